@@ -117,6 +117,9 @@ namespace TeldaLor.PcLink.Connection
 
         protected override void ClearIOBuffer()
         {
+            // Every command clears the buffers just before it sends, so the status left by the
+            // command before is cleared with them and each wait sees only its own answer.
+            isscStatus = ISSCStatusEnum.Non;
             serialPort.DiscardInBuffer();
             serialPort.DiscardOutBuffer();
         }
@@ -180,7 +183,7 @@ namespace TeldaLor.PcLink.Connection
                 command[9] = Convert.ToByte(_mac.Substring(2,2), 16);
                 command[10] = Convert.ToByte(_mac.Substring(0,2), 16);
 
-                // isscStatus is set only by the receive handler. Each loop polls it every 1 ms
+                // isscStatus is cleared by ClearIOBuffer and set by the receive handler. Each loop polls it every 1 ms
                 // until the expected state appears or the time limit passes. The timeout is thrown
                 // only to reach the catch block, so the caller sees false.
                 startTime = DateTime.Now;

@@ -8,9 +8,7 @@ using log4net;
 using System.Threading;
 using TeldaLor.PcLink.Meter;
 using System.Timers;
-using TeldaLor.PcLink.Util;
 using System.Management;
-using TeldaLor.PcLink.Tweezers;
 
 // @控制元件 SiliconLab Bluetooth Connection Class V4
 namespace TeldaLor.PcLink.Connection
@@ -325,15 +323,14 @@ namespace TeldaLor.PcLink.Connection
                     if (this.baudRate == 0)
                     {
                         // 19200 is tried before 9600. Every failed attempt closes the handle
-                        // before the next rate reopens it. This overload does not break after a
-                        // success, so a later rate may still be tried on the same bridge.
+                        // before the next rate reopens it, and the first success ends the loop.
                         BaudRateType[] tryBaudRateArray = new TeldaLor.PcLink.Meter.BaudRateType[] { BaudRateType.BR19200, TeldaLor.PcLink.Meter.BaudRateType.BR9600 };
                         foreach (BaudRateType br in tryBaudRateArray)
                         {
                             this.baudRate = (uint)br;
                             if (initHIDCable(i))
                             {
-                                if (ConnectWithMeter()) isOk = true;
+                                if (ConnectWithMeter()) { isOk = true; break; }
                                 else DisconnectMeter();
                             }
                             else DisconnectMeter();
@@ -367,16 +364,17 @@ namespace TeldaLor.PcLink.Connection
                     else
                     {
                         // With no MAC given, the dongle runs an inquiry and each MAC found is
-                        // dialled in turn. isAssignMac stays true afterwards, so later connects
-                        // dial the last MAC tried. The handle is always closed after the loop.
+                        // dialled in turn until one connects. isAssignMac stays true afterwards,
+                        // so later connects dial the last MAC tried. The handle is closed after
+                        // the loop only when no MAC connected.
                         List<string> macArList = DiscoveryTeldalorDeviceMac(false);
                         for (int macArIdx = 0; macArIdx < macArList.Count; macArIdx++)
                         {
                             this.macAddress = macArList[macArIdx];
                             this.isAssignMac = true;
-                            if (ConnectBTDongle(i) && ConnectWithMeter()) isOk = true;
+                            if (ConnectBTDongle(i) && ConnectWithMeter()) { isOk = true; break; }
                         }
-                        DisconnectMeter();
+                        if (!isOk) DisconnectMeter();
                     }
                     break;
                 default:break;
@@ -454,14 +452,14 @@ namespace TeldaLor.PcLink.Connection
                             this.macAddress = macArList[macArIdx];
                             this.isAssignMac = true;
                             // The loop stops at the first MAC whose meter also matches projCode.
-                            // The DisconnectMeter below still runs after a match.
+                            // The DisconnectMeter below runs only when none matched.
                             if (ConnectBTDongle(i) && ConnectWithMeter() && CheckMeterType(projCode))
                             {
                                 isOk = true;
                                 break;
                             }
                         }
-                        DisconnectMeter();
+                        if (!isOk) DisconnectMeter();
                     }
                     break;
                 default: break;

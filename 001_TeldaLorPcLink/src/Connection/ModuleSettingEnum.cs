@@ -1,0 +1,13 @@
+namespace TeldaLor.PcLink.Connection
+{
+    /// <summary>
+    /// The dongle's EEPROM settings that ISSCDongleConnection reads and writes.
+    /// </summary>
+    public enum ModuleSettingEnum
+    {
+        BTDeviceName,
+        APPBundleSeedID,
+        APPBundleID,
+        APPProtocol
+    }
+}

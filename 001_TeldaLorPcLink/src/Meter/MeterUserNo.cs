@@ -1,0 +1,7 @@
+namespace TeldaLor.PcLink.Meter
+{
+    public enum MeterUserNo
+    {
+        CurrentUser
+    }
+}
