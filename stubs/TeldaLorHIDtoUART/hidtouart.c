@@ -11,7 +11,7 @@
  *   checksum 0|1              plain 7-byte or 8-byte checksum frames (1)
  *   model N / variant N       memory words 0x88 and 0x8A (2015 = TI)
  *   serial HEX16              words 0xCA..0xD0, each word high byte first
- *   clock Y/M/D H:M
+ *   clock Y/M/D H:M            (2000/1/1 0:00)
  *   record Y/M/D H:M glucose V | record Y/M/D H:M pressure SYS DIA PULSE   (newest first)
  *   word ADDR VALUE           a memory word, in hex, applied after the records
  *   badsum CC                 replies to command CC (hex) carry a wrong checksum
@@ -71,6 +71,7 @@ static void load(void)
     FILE *f = fopen(meterPath(), "r");
     memset(mem, 0xFF, sizeof mem);
     memset(clockBytes, 0, sizeof clockBytes);
+    packDate(clockBytes, 2000, 1, 1);
     bridgeCount = f ? 1 : 0;
     meterBaud = 19200;
     hasChecksum = 1;
