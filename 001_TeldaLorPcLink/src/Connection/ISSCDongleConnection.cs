@@ -43,8 +43,8 @@ namespace TeldaLor.PcLink.Connection
                 // The name is upper-cased before the port is built, so "com3" and "COM3" open the
                 // same port.
                 serialPort = new SerialPort(portName.ToUpper());
-                // DataReceived runs on a thread-pool thread. It is the only place that sets
-                // isscStatus, EEPData and macList, and the command methods below poll those fields
+                // DataReceived runs on a thread-pool thread. It sets isscStatus, EEPData and
+                // macList from the replies, and the command methods below poll those fields
                 // from the calling thread.
                 serialPort.DataReceived += new SerialDataReceivedEventHandler(serialPort_DataReceived);
                 serialPort.Parity = Parity.None;
@@ -183,7 +183,8 @@ namespace TeldaLor.PcLink.Connection
                 command[9] = Convert.ToByte(_mac.Substring(2,2), 16);
                 command[10] = Convert.ToByte(_mac.Substring(0,2), 16);
 
-                // isscStatus is cleared by ClearIOBuffer and set by the receive handler. Each loop polls it every 1 ms
+                // isscStatus is cleared by ClearIOBuffer and set by the receive handler. Each loop
+                // polls it every 1 ms
                 // until the expected state appears or the time limit passes. The timeout is thrown
                 // only to reach the catch block, so the caller sees false.
                 startTime = DateTime.Now;
