@@ -5,8 +5,8 @@
 '   model NAME               the model it reports, such as TD4225C
 '   record U TEXT            a record of user U (1 for a single-user meter), newest first,
 '                            such as: record 1 04/13/2005,06:30 pm,1,165,Gen,0
-' Reads, clears and the clock need the port open and the model found; otherwise the numbers are
-' negative, the strings "-1" and the clears False.
+' Reads and clears need the port open and the model found, the clock only the port open;
+' otherwise the numbers are negative, the strings "-1" and the clears False.
 
 Public Interface TDICLib
   Function TDIC_CommWithMeter(ByVal ComPort As Short, ByVal ModelNo As String) As Short

@@ -8,12 +8,10 @@ namespace TeldaLor.PcLink.Meter.Record
     public abstract class AbstractRecord
     {
         private DateTime measureTime;
-        private String reading;
 
-        protected AbstractRecord(DateTime measureTime, String reading)
+        protected AbstractRecord(DateTime measureTime)
         {
             this.measureTime = measureTime;
-            this.reading = reading;
         }
 
         public DateTime MeasureTime
@@ -33,9 +31,14 @@ namespace TeldaLor.PcLink.Meter.Record
             return new DateTime(year, month, day, hour, minute, 0);
         }
 
+        /// <summary>
+        /// The measured values as text, such as "glucose 132".
+        /// </summary>
+        protected abstract String Reading { get; }
+
         public override String ToString()
         {
-            return measureTime.ToString("yyyy/MM/dd HH:mm") + " " + reading;
+            return measureTime.ToString("yyyy/MM/dd HH:mm") + " " + Reading;
         }
     }
 }

@@ -11,7 +11,7 @@ namespace TeldaLor.PcLink.Meter.Record
         private Int32 value;
 
         public BloodGlucose(Byte[] data)
-            : base(DecodeDate(data, data[3] & 0x1F, data[2] & 0x3F), "glucose " + (data[4] + (data[5] << 8)))
+            : base(DecodeDate(data, data[3] & 0x1F, data[2] & 0x3F))
         {
             value = data[4] + (data[5] << 8);
         }
@@ -19,6 +19,11 @@ namespace TeldaLor.PcLink.Meter.Record
         public Int32 Value
         {
             get { return value; }
+        }
+
+        protected override String Reading
+        {
+            get { return "glucose " + value; }
         }
     }
 }

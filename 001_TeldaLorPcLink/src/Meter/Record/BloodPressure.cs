@@ -13,7 +13,7 @@ namespace TeldaLor.PcLink.Meter.Record
         private Int32 pulse;
 
         public BloodPressure(Byte[] data)
-            : base(DecodeDate(data, data[3] & 0x1F, data[2] & 0x3F), "pressure " + (data[4] + (data[5] << 8)) + "/" + data[6] + " pulse " + data[7])
+            : base(DecodeDate(data, data[3] & 0x1F, data[2] & 0x3F))
         {
             systolic = data[4] + (data[5] << 8);
             diastolic = data[6];
@@ -33,6 +33,11 @@ namespace TeldaLor.PcLink.Meter.Record
         public Int32 Pulse
         {
             get { return pulse; }
+        }
+
+        protected override String Reading
+        {
+            get { return "pressure " + systolic + "/" + diastolic + " pulse " + pulse; }
         }
     }
 }

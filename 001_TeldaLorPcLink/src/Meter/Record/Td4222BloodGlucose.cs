@@ -11,7 +11,7 @@ namespace TeldaLor.PcLink.Meter.Record
         private Int32 value;
 
         public Td4222BloodGlucose(Byte[] data)
-            : base(DecodeDate(data, data[2] & 0x1F, 0), "glucose " + (((data[2] >> 5) << 8) + data[3]))
+            : base(DecodeDate(data, data[2] & 0x1F, 0))
         {
             value = ((data[2] >> 5) << 8) + data[3];
         }
@@ -19,6 +19,11 @@ namespace TeldaLor.PcLink.Meter.Record
         public Int32 Value
         {
             get { return value; }
+        }
+
+        protected override String Reading
+        {
+            get { return "glucose " + value; }
         }
     }
 }
