@@ -313,7 +313,7 @@ Public Class DownLoadDataClass
           ' Records of an unlisted type are still added, with only date and time filled.
           m_ixDT.Rows.Add(row)
         Else
-          If tStr.Substring(0, 2) = "-1" Then
+          If Left(tStr, 2) = "-1" Then
             Throw New System.Exception
           Else
             MsgBox(MainForm.rm.GetString("Msg_ReadMeterData"), MsgBoxStyle.OkOnly, MainForm.rm.GetString("FormTitle"))
@@ -424,7 +424,7 @@ Public Class DownLoadDataClass
           m_ixDT.Rows.Add(row)
         Else
           '2008/09/26 fix the TD-4257B download exist -1, then program crushed.
-          If tStr.Substring(0, 1) = "-" Then
+          If Left(tStr, 1) = "-" Then
             Throw New System.Exception
           Else
             MsgBox(MainForm.rm.GetString("Msg_ReadMeterData"), MsgBoxStyle.OkOnly, MainForm.rm.GetString("FormTitle"))

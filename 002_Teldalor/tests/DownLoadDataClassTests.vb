@@ -2,7 +2,7 @@
 
 ''' <summary>
 ''' DownLoadDataClass on the TDSPortX stand-in, joined as MainForm joins them. Every meter here
-''' holds records, so no path that opens a message box is taken.
+''' holds records; a download that shows a message runs through Dismissing, which closes it.
 ''' </summary>
 Public Class DownLoadDataClassTests
 
@@ -19,6 +19,19 @@ Public Class DownLoadDataClassTests
 
   Private Shared Function Row(ByVal table As DataTable, ByVal i As Integer) As String
     Return String.Join("|", Array.ConvertAll(table.Rows(i).ItemArray, Function(o) o.ToString))
+  End Function
+
+  ''' <summary>Runs a download, closing each message box that it opens as a user clicking OK.</summary>
+  Private Shared Function Dismissing(ByVal download As Func(Of DataTable)) As DataTable
+    Using clicker As New Windows.Forms.Timer With {.Interval = 200}
+      AddHandler clicker.Tick, Sub()
+                                 For i As Integer = Windows.Forms.Application.OpenForms.Count - 1 To 0 Step -1
+                                   If Windows.Forms.Application.OpenForms(i).Modal Then Windows.Forms.Application.OpenForms(i).Close()
+                                 Next
+                               End Sub
+      clicker.Start()
+      Return download()
+    End Using
   End Function
 
   <Fact>
@@ -69,6 +82,15 @@ Public Class DownLoadDataClassTests
     Assert.True(dl.ClearMemory(1))
     Assert.Equal(2, dl.getLastNRecord(10, 2).Rows.Count)
     Assert.True(dl.ClearMemory())
+  End Sub
+
+  <Fact>
+  Public Sub BlankRecordsAreSkippedAndTheOthersKept()
+    Dim dl As DownLoadDataClass = Meter("TD-3232", "TD3232", "1 04/13/2005,06:30 pm,1,165,Gen,0", "1 ",
+      "1 04/11/2005,07:05 am,1,98,AC,0", "2 04/12/2005,07:05 am,1,98,Gen,0", "2 ", "2 04/10/2005,09:15 pm,1,110,PC,0")
+    Assert.True(dl.OpenComPort())
+    Assert.Equal("04/11/2005|07:05|1|98|0|0|1|AC", Row(Dismissing(Function() dl.getLastNRecord(10)), 1))
+    Assert.Equal("04/10/2005|09:15|1|110|0|0|2|PC", Row(Dismissing(Function() dl.getLastNRecord(10, 2)), 1))
   End Sub
 
   <Fact>

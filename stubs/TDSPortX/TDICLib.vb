@@ -5,6 +5,7 @@
 '   model NAME               the model it reports, such as TD4225C
 '   record U TEXT            a record of user U (1 for a single-user meter), newest first,
 '                            such as: record 1 04/13/2005,06:30 pm,1,165,Gen,0
+'                            ("record 1 " with no text plays a blank record)
 ' Reads and clears need the port open and the model found, the clock only the port open;
 ' otherwise the numbers are negative, the strings "-1" and the clears False.
 
@@ -39,7 +40,7 @@ Public Class TDICLibClass
     If path Is Nothing Then path = "tdsmeter.txt"
     If Not File.Exists(path) Then Return
     For Each line As String In File.ReadAllLines(path)
-      Dim part() As String = line.Trim.Split(New Char() {" "c}, 3)
+      Dim part() As String = line.TrimStart.Split(New Char() {" "c}, 3)
       If part(0) = "port" Then meterPort = Short.Parse(part(1))
       If part(0) = "model" Then meterModel = part(1)
       If part(0) = "record" AndAlso part.Length = 3 Then records(Integer.Parse(part(1))).Add(part(2))
