@@ -98,6 +98,13 @@ namespace TeldaLor.PcLink.Tests
             Assert.Equal(448, meter.GetRecordAmount());
             Assert.Equal(100, ((Td4222BloodGlucose)meter.GetRecord(0)).Value);
             Assert.Equal(547, ((Td4222BloodGlucose)meter.GetRecord(447)).Value);
+            lines.Add("word 00FC 0009");
+            Meter(lines);
+            connection.DisconnectMeter();
+            meter = Connect(new SiliconLabHIDConnection(Vid, Pid));
+            Assert.Equal(448, meter.GetRecordAmount());
+            Assert.Equal(new[] { 538, 547, 100, 537 },
+                Array.ConvertAll(new[] { 0, 9, 10, 447 }, i => ((Td4222BloodGlucose)meter.GetRecord(i)).Value));
             meter.ClearAllRecords();
             Assert.Equal(0, meter.GetRecordAmount());
         }
@@ -108,6 +115,8 @@ namespace TeldaLor.PcLink.Tests
             Meter(new[] { "bridges 3", "checksum 0", "model 4222", "variant 2005" });
             Assert.Equal(3, new SiliconLabHIDConnection(Vid, Pid).QueryDeviceAmount());
             Assert.Equal(0, Connect(new SiliconLabHIDConnection(Vid, Pid)).GetRecordAmount());
+            connection.DisconnectMeter();
+            Assert.Equal(0, Connect(new SiliconLabHIDConnection(Vid, Pid, BaudRateType.BR19200)).GetRecordAmount());
         }
 
         [Fact]
@@ -142,6 +151,13 @@ namespace TeldaLor.PcLink.Tests
         }
 
         [Fact]
+        public void ReplyArrivingInPiecesIsJoined()
+        {
+            Meter(new List<string>(TiMeter) { "split 3" });
+            Assert.Equal("0123456789abcdef", Connect(new SiliconLabHIDConnection(Vid, Pid)).GetSerialNumber());
+        }
+
+        [Fact]
         public void DongleDialsAGivenAddressAndHangsUp()
         {
             Meter(new List<string>(TiMeter) { "dongle 001A7DDA7113 00A0508899AA" });
@@ -149,6 +165,13 @@ namespace TeldaLor.PcLink.Tests
             Assert.Equal("0123456789abcdef", meter.GetSerialNumber());
             connection.DisconnectMeter();
             Assert.ThrowsAny<Exception>(() => meter.GetSerialNumber());
+            Assert.True(connection.ConnectMeter());
+            Assert.Equal(2, meter.GetRecordAmount());
+            connection.DisconnectMeter();
+            Meter(new List<string>(TiMeter) { "dongle 001A7DDA7113 00A0508899AA", "checksum 0" });
+            Assert.False(connection.ConnectMeter());
+            Meter(new List<string>(TiMeter) { "dongle 001A7DDA7113 00A0508899AA" });
+            Assert.True(connection.ConnectMeter());
         }
 
         [Fact]
@@ -159,6 +182,21 @@ namespace TeldaLor.PcLink.Tests
                 new SiliconLabHIDConnection(Vid, Pid, HIDConnectionType.BTDongle).DiscoveryTeldalorDeviceMac(true));
             Td4222 meter = Connect(new SiliconLabHIDConnection(Vid, Pid, HIDConnectionType.BTDongle));
             Assert.Equal(2, meter.GetRecordAmount());
+            connection.DisconnectMeter();
+            connection = new SiliconLabHIDConnection(Vid, Pid, HIDConnectionType.BTDongle);
+            meter = new Td4222(connection, 0, 0, 60, 2);
+            Assert.True(connection.ConnectMeter(MeterType.Td4222));
+            Assert.Equal(2, meter.GetRecordAmount());
+        }
+
+        [Fact]
+        public void DongleInquiryWithNoDongleFailsToConnect()
+        {
+            Meter(TiMeter);
+            connection = new SiliconLabHIDConnection(Vid, Pid, HIDConnectionType.BTDongle);
+            new Td4222(connection, 0, 0, 60, 2);
+            Assert.False(connection.ConnectMeter());
+            Assert.False(connection.ConnectMeter(MeterType.Td4222));
         }
     }
 }

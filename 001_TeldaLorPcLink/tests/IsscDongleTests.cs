@@ -61,6 +61,7 @@ namespace TeldaLor.PcLink.Tests
             Assert.True(connection.readEEPROM(ModuleSettingEnum.APPBundleID));
             Assert.Equal("com.teldalor" + new string('\0', 20), connection.EEPResult);
             Assert.True(connection.DataByPass(new byte[] { 0x5A }));
+            Assert.True(connection.DataByPass(new byte[12]));
             Assert.True(connection.linkTerminate());
         }
 

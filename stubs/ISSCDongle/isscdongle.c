@@ -4,7 +4,7 @@
  * port name) and answers the dongle's frames from its own state until it is killed. ADDR are the
  * 12-digit addresses that its discovery finds and that it will link to.
  * Commands 01 OP FD LEN ...; events 04 EC LEN ...; AT frames 02 + 6 header bytes + text + CR LF,
- * answered by 02 and text. */
+ * answered by 02 and text ending in CR LF. */
 #define _XOPEN_SOURCE 600
 #define _DEFAULT_SOURCE
 #include <ctype.h>
@@ -97,14 +97,14 @@ static void atCommand(const char *text)
     char reply[600];
     if (sscanf(text, "+ISSC_W_EEP:%4x%2x", &address, &length) == 2) {
         for (i = 0; i < length && sscanf(text + 18 + 2 * i, "%2x", &value) == 1; i++) eeprom[(address + i) & 0xFFFF] = value;
-        atReply("OK\r");
+        atReply("OK\r\n");
     } else if (sscanf(text, "+ISSC_R_EEP:%4x%2x", &address, &length) == 2) {
         sprintf(reply, "OK:%02X", length);
         for (i = 0; i < length; i++) sprintf(reply + 5 + 2 * i, "%02X", eeprom[(address + i) & 0xFFFF]);
-        strcat(reply, "\r");
+        strcat(reply, "\r\n");
         atReply(reply);
-    } else if (!strncmp(text, "+ISSC_BYPASS:", 13)) atReply(connected ? "OK\r" : "ERROR\r");
-    else atReply("ERROR\r");
+    } else if (!strncmp(text, "+ISSC_BYPASS:", 13)) atReply(connected ? "OK\r\n" : "ERROR\r\n");
+    else atReply("ERROR\r\n");
 }
 
 static void stop(int signal)

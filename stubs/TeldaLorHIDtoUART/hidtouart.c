@@ -15,6 +15,7 @@
  *   record Y/M/D H:M glucose V | record Y/M/D H:M pressure SYS DIA PULSE   (newest first)
  *   word ADDR VALUE           a memory word, in hex, applied after the records
  *   badsum CC                 replies to command CC (hex) carry a wrong checksum
+ *   split N                   a read returns at most N bytes, as when a reply comes in pieces
  *   dongle ADDR...            a dongle sits between bridge and meter; its inquiry finds these */
 #include <stdio.h>
 #include <stdlib.h>
@@ -38,7 +39,7 @@ static unsigned char tiRecords[MAX_RECORDS][8], oldRecords[MAX_RECORDS][4];
 static int recordCount, isTI;
 static unsigned char clockBytes[4];
 static unsigned meterBaud;
-static int hasChecksum, badSumCommand;
+static int hasChecksum, badSumCommand, splitSize;
 static char macs[16][13];
 static int macCount, dataMode, escapeMatched, lineLength;
 static char line[256];
@@ -76,6 +77,7 @@ static void load(void)
     meterBaud = 19200;
     hasChecksum = 1;
     badSumCommand = -1;
+    splitSize = 0;
     recordCount = macCount = dataMode = escapeMatched = lineLength = 0;
     while (f && fgets(text, sizeof text, f)) {
         char *rest;
@@ -87,6 +89,7 @@ static void load(void)
         else if (!strcmp(key, "model")) putWord(0x88, atoi(rest));
         else if (!strcmp(key, "variant")) putWord(0x8A, atoi(rest));
         else if (!strcmp(key, "badsum")) badSumCommand = (int)strtol(rest, NULL, 16);
+        else if (!strcmp(key, "split")) splitSize = atoi(rest);
         else if (!strcmp(key, "serial")) {
             for (i = 0; i < 8 && sscanf(rest + 2 * i, "%2x", &a) == 1; i++) mem[0xCA + (i ^ 1)] = a;
         } else if (!strcmp(key, "clock") && sscanf(rest, "%d/%d/%d %d:%d", &y, &mo, &d, &h, &mi) == 5) {
@@ -311,6 +314,7 @@ int HidUart_Read(void *device, unsigned char *buffer, unsigned numBytesToRead, u
 {
     unsigned n = (unsigned)rxLength < numBytesToRead ? (unsigned)rxLength : numBytesToRead;
     if (!bridge(device)) return HID_UART_INVALID_HANDLE;
+    if (splitSize > 0 && n > (unsigned)splitSize) n = splitSize;
     memcpy(buffer, rxQueue, n);
     memmove(rxQueue, rxQueue + n, rxLength - n);
     rxLength -= n;

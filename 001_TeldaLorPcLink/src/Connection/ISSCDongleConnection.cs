@@ -444,41 +444,50 @@ namespace TeldaLor.PcLink.Connection
         /// </summary>
         private void serialPort_DataReceived(object obj, SerialDataReceivedEventArgs e)
         {
-            byte packetType = (byte)serialPort.ReadByte();
-            Console.WriteLine("PacketType::" + packetType);
-            switch (packetType)
+            try
             {
-                case 0x04:
-                    byte eventCode = (byte)serialPort.ReadByte();
-                    byte parameterTotallLength = (byte)serialPort.ReadByte();
-                    Console.WriteLine("eventCode::" + eventCode);
-                    Console.WriteLine("length::" + parameterTotallLength);
-                    // ReadByte blocks up to the 2000 ms ReadTimeout for each byte. A short frame
-                    // throws TimeoutException inside this handler.
-                    byte[] rxData = new byte[parameterTotallLength];
-                    for (int i = 0; i < parameterTotallLength; i++)
-                    {
-                        rxData[i] = (byte)serialPort.ReadByte();
-                        Console.WriteLine("," + rxData[i]);
-                    }
-                    // Events with any other code are read in full and then dropped, so the stream
-                    // stays aligned on frame boundaries.
-                    switch (eventCode)
-                    {
-                        case 0xC0:
-                            CmdCompleteParse_0xC0(rxData);
-                            break;
-                        case 0xC1:
-                            CmdLinkNotificationParse_0xC1(rxData);
-                            break;
-                        case 0xC2:
-                            CmdDiscoveryParse_0xC2(rxData);
-                            break;
-                    }
-                    break;//  parameterTotallLength +2 is event length.
-                case 0x02:
-                    ATCmdParse(serialPort.ReadExisting());
-                    break;
+                byte packetType = (byte)serialPort.ReadByte();
+                Console.WriteLine("PacketType::" + packetType);
+                switch (packetType)
+                {
+                    case 0x04:
+                        byte eventCode = (byte)serialPort.ReadByte();
+                        byte parameterTotallLength = (byte)serialPort.ReadByte();
+                        Console.WriteLine("eventCode::" + eventCode);
+                        Console.WriteLine("length::" + parameterTotallLength);
+                        // ReadByte blocks up to the 2000 ms ReadTimeout for each byte. A short frame
+                        // throws TimeoutException, which the catch below logs.
+                        byte[] rxData = new byte[parameterTotallLength];
+                        for (int i = 0; i < parameterTotallLength; i++)
+                        {
+                            rxData[i] = (byte)serialPort.ReadByte();
+                            Console.WriteLine("," + rxData[i]);
+                        }
+                        // Events with any other code are read in full and then dropped, so the stream
+                        // stays aligned on frame boundaries.
+                        switch (eventCode)
+                        {
+                            case 0xC0:
+                                CmdCompleteParse_0xC0(rxData);
+                                break;
+                            case 0xC1:
+                                CmdLinkNotificationParse_0xC1(rxData);
+                                break;
+                            case 0xC2:
+                                CmdDiscoveryParse_0xC2(rxData);
+                                break;
+                        }
+                        break;//  parameterTotallLength +2 is event length.
+                    case 0x02:
+                        ATCmdParse(serialPort.ReadExisting());
+                        break;
+                }
+            }
+            catch (Exception ex)
+            {
+                // A frame that breaks off is dropped here, on the port's own thread, and the
+                // command that waits for it times out.
+                log.Debug("serialPort_DataReceived::" + ex.Message);
             }
         }
 
@@ -510,13 +519,14 @@ namespace TeldaLor.PcLink.Connection
         }
 
         /// <summary>
-        /// Every discovery event replaces the list. Each 6 bytes form one address, written with the
-        /// last byte first: 55 44 33 22 11 00 becomes "001122334455". All-zero slots are skipped,
-        /// and a trailing partial group is ignored.
+        /// Every discovery event puts a new list in place of the old, so a list that a caller holds
+        /// is never changed under it. Each 6 bytes form one address, written with the last byte
+        /// first: 55 44 33 22 11 00 becomes "001122334455". All-zero slots are skipped, and a
+        /// trailing partial group is ignored.
         /// </summary>
         private void CmdDiscoveryParse_0xC2(byte[] rxData)
         {
-            macList.Clear();
+            List<string> found = new List<string>();
             string newMAC = string.Empty;
             for (int i = 0; i < rxData.Length; i++)
             {
@@ -524,11 +534,12 @@ namespace TeldaLor.PcLink.Connection
                 if (newMAC.Length == 12)
                 {
                     if (newMAC != "000000000000")
-                        macList.Add(newMAC);
+                        found.Add(newMAC);
 
                     newMAC = string.Empty;
                 }
             }
+            macList = found;
             isscStatus = ISSCStatusEnum.DiscoverySuccess;
         }
 
@@ -547,12 +558,12 @@ namespace TeldaLor.PcLink.Connection
                 {
                     int length = Convert.ToInt16(rxData.Substring(idx + 1, 2), 16);
                     idx += 3;
-                    // After the colon and the two length digits, the text is hex pairs, each
-                    // turned into one character. ":0441424344" gives "ABCD". Only "\r" is
-                    // stripped, so the text must not hold other non-hex characters.
+                    // After the colon and the two length digits come that many bytes as hex pairs,
+                    // each turned into one character. ":0441424344" gives "ABCD". What follows
+                    // them, such as CR LF or "OK", is not read.
                     string tmpString = rxData.Substring(idx, rxData.Length - idx).Replace("\r", "");
                     EEPData = string.Empty;
-                    for (int i = 0; i < tmpString.Length; i = i + 2)
+                    for (int i = 0; i < 2 * length; i = i + 2)
                     {
                         EEPData += Convert.ToChar(Convert.ToInt16(tmpString.Substring(i, 2), 16));
                     }
@@ -783,7 +794,7 @@ namespace TeldaLor.PcLink.Connection
         /// </summary>
         public bool DataByPass(byte[] txData)
         {
-            byte[] command = new byte[38];
+            byte[] command;
             byte[] asciiBytes;
             string cmdATCommand,hexDecString;
             DateTime startTime;
@@ -801,18 +812,21 @@ namespace TeldaLor.PcLink.Connection
             }
             try
             {
+                // As in writeEEPROM, the frame is the AT text plus 7 header bytes and CR LF, and
+                // byte 3 counts the text and the two CR LF pairs.
+                command = new byte[cmdATCommand.Length + 9];
                 command[0] = 0x02;
                 command[1] = 0x01;
                 command[2] = 0x20;
-                command[3] = 0x13;
+                command[3] = (byte)(cmdATCommand.Length + 4);
                 command[4] = 0x00;
                 command[5] = 0x0D;
                 command[6] = 0x0A;
                 asciiBytes = Encoding.ASCII.GetBytes(cmdATCommand);
                 for (int i = 0; i < cmdATCommand.Length; i++)
                     command[7 + i] = asciiBytes[i];
-                command[25] = 0x0D;
-                command[26] = 0x0A;
+                command[7 + cmdATCommand.Length] = 0x0D;
+                command[8 + cmdATCommand.Length] = 0x0A;
                 startTime = DateTime.Now;
 
                 ClearIOBuffer();

@@ -97,7 +97,7 @@ namespace TeldaLor.PcLink.Connection
         private ushort meterPID = 0;
         /// <summary>
         /// Zero means "not chosen yet": the connect paths then try 19200 and then 9600.
-        /// ConnectWithMeter puts it back to zero after any failed handshake, so the next
+        /// ConnectWithMeter puts it back to zero after any failed handshake over UART, so the next
         /// ConnectMeter probes again.
         /// </summary>
         private uint baudRate = 0;// HID uart default is 0
@@ -301,17 +301,24 @@ namespace TeldaLor.PcLink.Connection
         private bool connectAllHID(uint hidDeviceNumber)
         {
             bool connected = false;
+            ConnectToMeterException failure = null;
             // Bridges are tried in enumeration order, and the first one that succeeds wins. Its
-            // index is kept for the next connect.
+            // index is kept for the next connect. A bridge that throws (fixed baud) does not end
+            // the scan; its exception is thrown only when no bridge connected.
             for (uint i = 0; i < hidDeviceNumber; i++) // check each hid device
             {
-                if (connectSpecifiedHID(i))
+                try
                 {
-                    this.connectedHIDNO = i;
-                    connected = true;
-                    break;
+                    if (connectSpecifiedHID(i))
+                    {
+                        this.connectedHIDNO = i;
+                        connected = true;
+                        break;
+                    }
                 }
+                catch (ConnectToMeterException ex) { failure = ex; }
             }
+            if (!connected && failure != null) throw failure;
             return connected;
         }
         private bool connectSpecifiedHID(uint i)
@@ -364,11 +371,11 @@ namespace TeldaLor.PcLink.Connection
                     else
                     {
                         // With no MAC given, the dongle runs an inquiry and each MAC found is
-                        // dialled in turn until one connects. isAssignMac stays true afterwards,
-                        // so later connects dial the last MAC tried. The handle is closed after
-                        // the loop only when no MAC connected.
+                        // dialled in turn until one connects (none when the inquiry failed).
+                        // isAssignMac stays true afterwards, so later connects dial the last MAC
+                        // tried. The handle is closed after the loop only when no MAC connected.
                         List<string> macArList = DiscoveryTeldalorDeviceMac(false);
-                        for (int macArIdx = 0; macArIdx < macArList.Count; macArIdx++)
+                        for (int macArIdx = 0; macArList != null && macArIdx < macArList.Count; macArIdx++)
                         {
                             this.macAddress = macArList[macArIdx];
                             this.isAssignMac = true;
@@ -385,15 +392,21 @@ namespace TeldaLor.PcLink.Connection
         private bool connectAllHID(uint hidDeviceNumber, MeterType projCode)
         {
             bool connected = false;
+            ConnectToMeterException failure = null;
             for (uint i = 0; i < hidDeviceNumber; i++) // check each hid device
             {
-                if (connectSpecifiedHID(i,projCode))
+                try
                 {
-                    this.connectedHIDNO = i;
-                    connected = true;
-                    break;
+                    if (connectSpecifiedHID(i,projCode))
+                    {
+                        this.connectedHIDNO = i;
+                        connected = true;
+                        break;
+                    }
                 }
+                catch (ConnectToMeterException ex) { failure = ex; }
             }
+            if (!connected && failure != null) throw failure;
             return connected;
         }
         private bool connectSpecifiedHID(uint i ,MeterType projCode)
@@ -422,6 +435,7 @@ namespace TeldaLor.PcLink.Connection
                             }
                             else
                             {
+                                DisconnectMeter();
                                 throw new ConnectToMeterException("ConnectWithMeter");
                             }
                         }
@@ -431,10 +445,15 @@ namespace TeldaLor.PcLink.Connection
                         if (initHIDCable(i))
                         {
                             if (ConnectWithMeter() && CheckMeterType(projCode)) return true;
-                            else throw new ConnectToMeterException("ConnectWithMeter fail");
+                            else
+                            {
+                                DisconnectMeter();
+                                throw new ConnectToMeterException("ConnectWithMeter fail");
+                            }
                         }
                         else
                         {
+                            DisconnectMeter();
                             throw new ConnectToMeterException("initHIDCable fail");
                         }
                     }
@@ -447,7 +466,7 @@ namespace TeldaLor.PcLink.Connection
                     else
                     {
                         List<string> macArList = DiscoveryTeldalorDeviceMac(false);
-                        for (int macArIdx = 0; macArIdx < macArList.Count; macArIdx++)
+                        for (int macArIdx = 0; macArList != null && macArIdx < macArList.Count; macArIdx++)
                         {
                             this.macAddress = macArList[macArIdx];
                             this.isAssignMac = true;
@@ -520,9 +539,9 @@ namespace TeldaLor.PcLink.Connection
             if (!connected)
             {
                 DisconnectMeter();
-                // Resetting to zero makes the next connect probe the baud rate again. A rate given
-                // by the caller is not kept after a failure.
-                this.baudRate = 0;
+                // Over UART, resetting to zero makes the next connect probe the baud rate again; a
+                // rate given by the caller is not kept after a failure. The dongle keeps its 19200.
+                if (this.connectWay == HIDConnectionType.UART) this.baudRate = 0;
             }
 
             return connected;
@@ -623,13 +642,14 @@ namespace TeldaLor.PcLink.Connection
             if (IsConnectionOpened())
             {
                 // Before the handle is closed, the dongle is switched from data mode to command
-                // mode with "+++AT". Then ATH hangs up the radio link and the buffers are drained.
-                // isBTDongleConnected is left as it is.
+                // mode with "+++AT". Then ATH hangs up the radio link and the buffers are drained,
+                // so the next connect opens and dials again.
                 if(this.isBTDongleConnected && this.connectWay == HIDConnectionType.BTDongle)
                 {
                     ChangeToATMode();
                     ATH();
                     ClearIOBuffer();
+                    this.isBTDongleConnected = false;
                 }
                 int isClosed = HidUart_Close(hidDevice);
                 if (isClosed == 0) hidDevice = IntPtr.Zero;
@@ -702,15 +722,20 @@ namespace TeldaLor.PcLink.Connection
         public override byte[] Receive(int rxCmdLength, int rxTimeoutInMS)
         {
             byte[] rxArray = new byte[rxCmdLength];
+            byte[] rxPart = new byte[rxCmdLength];
             uint RxExpected = (uint)rxArray.Length;
             uint RxActual = 0;
+            uint RxTotal = 0;
             DateTime startTime = DateTime.Now;
-            // The loop ends only when a single read succeeds and returns all rxCmdLength bytes.
-            // Every retry reads into the array from index 0. The deadline is checked against the
-            // wall clock after each failed read, so one blocking read can push the total past
-            // rxTimeoutInMS.
-            while (HidUart_Read(hidDevice, rxArray, RxExpected, ref RxActual) != HID_UART_SUCCESS || (RxExpected > RxActual))
+            // Each read asks for the bytes still missing, and what it returns is put after the
+            // bytes read before, until all rxCmdLength bytes are in. The deadline is checked
+            // against the wall clock after each short read, so one blocking read can push the
+            // total past rxTimeoutInMS.
+            while (HidUart_Read(hidDevice, rxPart, RxExpected - RxTotal, ref RxActual) != HID_UART_SUCCESS || (RxExpected > RxTotal + RxActual))
             {
+                Array.Copy(rxPart, 0, rxArray, RxTotal, RxActual);
+                RxTotal += RxActual;
+                RxActual = 0;
                 if ((DateTime.Now - startTime).TotalMilliseconds > rxTimeoutInMS)
                 {
                     throw new TimeoutException("timeout happen / process time(millisec) : " + (DateTime.Now - startTime).TotalMilliseconds);
@@ -718,6 +743,7 @@ namespace TeldaLor.PcLink.Connection
 
                 Thread.Sleep(1);
             }
+            Array.Copy(rxPart, 0, rxArray, RxTotal, RxActual);
             log.Debug("rxCmd : " + MeterCmdUtil.ConvertToHexString(rxArray) + " / process time(millisec) : " + (DateTime.Now - startTime).TotalMilliseconds);
 
             return rxArray;
@@ -803,12 +829,11 @@ namespace TeldaLor.PcLink.Connection
                     // in any letter case. The same MAC seen more than once is added only once.
                     if (myBinqLines[i].Length >= 17 && myBinqLines[i].ToUpper().Contains("1F00"))
                     {
-                        int myIndex = myBinqLines[i].IndexOf("1F00", 0);
+                        int myIndex = myBinqLines[i].ToUpper().IndexOf("1F00", 0);
                         // The MAC is the 12 characters that end one character before "1F00". For
                         // example, with "1F00" at index 20, characters 7 through 18 are taken. If
-                        // fewer than 13 characters come before it, or its case differs from
-                        // "1F00", Substring throws. That exception is caught and the method
-                        // returns false.
+                        // fewer than 13 characters come before it, Substring throws. That
+                        // exception is caught and the method returns false.
                         string mymac = myBinqLines[i].Substring(myIndex - 13, 12);
                         if (!macList.Contains(mymac)) macList.Add(mymac);
                     }

@@ -261,18 +261,19 @@ namespace TeldaLor.PcLink.Meter
             int address = 0;
             Byte[] recordData = new byte[4];
             // Records are 4 bytes from address 256, and index 0 is the newest. With TotalIdx 10,
-            // index 0 is at 256 + 9*4 = 292 and index 9 at 256. An index at or past MaxRecord when
-            // the memory is not full leaves the address at 0.
-            if (recIndex < MaxRecord)
+            // index 0 is at 256 + 9*4 = 292 and index 9 at 256. A full memory wraps around: the
+            // newest record is in slot NewestIdx - 1 and the older ones run down from there, then
+            // on from the top slot.
+            if (TotalIdx < MaxRecord)
             {
                 address = MemoryBase + (TotalIdx - recIndex - 1) * MemoryOffset;
             }
             else if (TotalIdx == MaxRecord)
             {
                 if (recIndex < NewestIdx)
-                    address = MemoryBase + (TotalIdx - recIndex - 1) * MemoryOffset;
+                    address = MemoryBase + (NewestIdx - recIndex - 1) * MemoryOffset;
                 else
-                    address = MemoryBase + (MaxRecord + NewestIdx - recIndex - 2) * MemoryOffset;
+                    address = MemoryBase + (MaxRecord + NewestIdx - recIndex - 1) * MemoryOffset;
             }
             Byte[] memoryData;
             // The 4-byte record is read as two words, at address and address+2, and stored low
