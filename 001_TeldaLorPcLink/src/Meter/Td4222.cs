@@ -34,12 +34,11 @@ namespace TeldaLor.PcLink.Meter
         /// </summary>
         public override Byte[] GetMemoryData(Byte lowByteAddress, Byte highByteAddress)
         {
-            AbstractConnection trxMedia = this.connection;
             Byte[] getValue, rtnB;
             Byte[] commandRead = new Byte[] { 0x51, 0x22, 0x00, 0x00, 0x00, 0x00, 0xA3 };
             commandRead[2] = lowByteAddress;
             commandRead[3] = highByteAddress;
-            getValue = trxMedia.SendAndReceiveNoChecksum(commandRead, 7, 2);
+            getValue = connection.SendAndReceiveNoChecksum(commandRead, 7, 2);
             rtnB = new Byte[2];
             rtnB[0] = getValue[4];
             rtnB[1] = getValue[5];
@@ -66,7 +65,7 @@ namespace TeldaLor.PcLink.Meter
                 memoryData = base.GetMemoryData(0x8A, 0x00);//Old TI don't have CheckSum
                 IsHasCheckSum = true;
             }
-            switch (Convert.ToInt32(memoryData[1] * 256 + memoryData[0]))
+            switch (memoryData[1] * 256 + memoryData[0])
             {
                 case 2015:
                     isti = true;
@@ -116,8 +115,7 @@ namespace TeldaLor.PcLink.Meter
 
         public override MeterInfo GetMeterInfo()
         {
-            MeterInfo mterinfo = new MeterInfo(GetMeterType().ToString(), String.Empty, 1);
-            return mterinfo;
+            return new MeterInfo(GetMeterType().ToString(), String.Empty, 1);
         }
         #endregion
 
@@ -318,7 +316,7 @@ namespace TeldaLor.PcLink.Meter
             }
         }       
         #endregion
-        #region false GetDateTime()
+        #region GetDateTime()
         public override DateTime GetDateTime()
         {
             checkHasCheckSum();
@@ -329,18 +327,18 @@ namespace TeldaLor.PcLink.Meter
             else
                 nValue = connection.SendAndReceiveNoChecksum(new Byte[] { 0x51, 0x23, 0x00, 0x00, 0x00, 0x00, 0xA3 }, 7, 1);//TD4222 don't have CheckSum
 
-            int sec = (nValue[2] & 0x1F); 
-            int min = (nValue[2] >> 5) + ((nValue[3] & 0x01) << 3);
+            int day = (nValue[2] & 0x1F); 
+            int month = (nValue[2] >> 5) + ((nValue[3] & 0x01) << 3);
             // Bits 1–7 of the fourth reply byte hold the years since 2000.
             int year = (nValue[3] >> 1) + 2000;//2000 ~ 2127
-            int hour = (nValue[4] & 0x3F);
-            int day = (nValue[5] & 0x1F);
-            DateTime dt = new DateTime(year, min, sec, day, hour, 0);
+            int minute = (nValue[4] & 0x3F);
+            int hour = (nValue[5] & 0x1F);
+            DateTime dt = new DateTime(year, month, day, hour, minute, 0);
             log.Debug("Get System Clock Time : " + dt.ToString("yyyy/MM/dd HH:mm:ss"));
             return dt;
         }
         #endregion
-        #region false SetDateTime()
+        #region SetDateTime()
         /// <summary>
         /// Packed layout: byte 2 holds the low 3 month bits above a 5-bit day, and byte 3 holds the
         /// years since 2000 above the month's top bit. Dec 25 2024 gives 0x99 and 0x31. Only years
@@ -373,7 +371,7 @@ namespace TeldaLor.PcLink.Meter
                 connection.SendAndReceiveNoChecksum(commandWrite, 7, 1);
         }
         #endregion
-        #region false GetSerialeNumber()
+        #region GetSerialNumber()
         public override string GetSerialNumber()
         {
             if (IsTIModel())
@@ -414,16 +412,16 @@ namespace TeldaLor.PcLink.Meter
             
             // Reads the four words at 0xCA, 0xCC, 0xCE and 0xD0, each printed high byte first,
             // which gives 16 lowercase hex digits.
-            Byte hw_id = 0xCA;
-            Byte firm_id;
+            Byte firstAddress = 0xCA;
+            Byte address;
             Byte[] value;
 		    for (int i = 0; i < 4; i++)
 		    {
-			    firm_id = Convert.ToByte(hw_id + (2*i));
+			    address = Convert.ToByte(firstAddress + (2*i));
                 if (IsHasCheckSum)
-                    value = base.GetMemoryData(firm_id, 0x00);
+                    value = base.GetMemoryData(address, 0x00);
                 else
-                    value = GetMemoryData(firm_id, 0x00);
+                    value = GetMemoryData(address, 0x00);
                 resultStr.Append(String.Format("{0:x2}", value[1]));
                 resultStr.Append(String.Format("{0:x2}", value[0]));
 		    }
