@@ -23,45 +23,45 @@ namespace TeldaLor.PcLink.Connection
         #region   CSharp Wrap DLL Import
         
         // return value
-        private const byte HID_UART_SUCCESS = (byte)0x00;
-        private const byte HID_UART_DEVICE_NOT_FOUND = (byte)0x01;
-        private const byte HID_UART_INVALID_HANDLE = (byte)0x02;
-        private const byte HID_UART_INVALID_DEVICE_OBJECT = (byte)0x03;
-        private const byte HID_UART_INVALID_PARAMETER = (byte)0x04;
-        private const byte HID_UART_INVALID_REQUEST_LENGTH = (byte)0x05;
-        private const byte HID_UART_READ_ERROR = (byte)0x10;
-        private const byte HID_UART_WRITE_ERROR = (byte)0x11;
-        private const byte HID_UART_READ_TIMED_OUT = (byte)0x12;
-        private const byte HID_UART_WRITE_TIMED_OUT = (byte)0x13;
-        private const byte HID_UART_DEVICE_IO_FAILED = (byte)0x14;
-        private const byte HID_UART_DEVICE_ACCESS_ERROR = (byte)0x15;
-        private const byte HID_UART_DEVICE_NOT_SUPPORTED = (byte)0x16;
-        private const byte HID_UART_UNKNOWN_ERROR = (byte)0xFF;
+        private const byte HID_UART_SUCCESS = 0x00;
+        private const byte HID_UART_DEVICE_NOT_FOUND = 0x01;
+        private const byte HID_UART_INVALID_HANDLE = 0x02;
+        private const byte HID_UART_INVALID_DEVICE_OBJECT = 0x03;
+        private const byte HID_UART_INVALID_PARAMETER = 0x04;
+        private const byte HID_UART_INVALID_REQUEST_LENGTH = 0x05;
+        private const byte HID_UART_READ_ERROR = 0x10;
+        private const byte HID_UART_WRITE_ERROR = 0x11;
+        private const byte HID_UART_READ_TIMED_OUT = 0x12;
+        private const byte HID_UART_WRITE_TIMED_OUT = 0x13;
+        private const byte HID_UART_DEVICE_IO_FAILED = 0x14;
+        private const byte HID_UART_DEVICE_ACCESS_ERROR = 0x15;
+        private const byte HID_UART_DEVICE_NOT_SUPPORTED = 0x16;
+        private const byte HID_UART_UNKNOWN_ERROR = 0xFF;
         // string type
-        private const byte HID_UART_GET_VID_STR = (byte)0x01;
-        private const byte HID_UART_GET_PID_STR = (byte)0x02;
-        private const byte HID_UART_GET_PATH_STR = (byte)0x03;
-        private const byte HID_UART_GET_SERIAL_STR = (byte)0x04;
-        private const byte HID_UART_GET_MANUFACTURER_STR = (byte)0x05;
-        private const byte HID_UART_GET_PRODUCT_STR = (byte)0x06;
+        private const byte HID_UART_GET_VID_STR = 0x01;
+        private const byte HID_UART_GET_PID_STR = 0x02;
+        private const byte HID_UART_GET_PATH_STR = 0x03;
+        private const byte HID_UART_GET_SERIAL_STR = 0x04;
+        private const byte HID_UART_GET_MANUFACTURER_STR = 0x05;
+        private const byte HID_UART_GET_PRODUCT_STR = 0x06;
         private const uint HID_UART_DEVICE_STRLEN = 260;
         // parity error reasons
-        private const byte HID_UART_PARITY_ERROR = (byte)0x01;
-        private const byte HID_UART_OVERRUN_ERROR = (byte)0x02;
+        private const byte HID_UART_PARITY_ERROR = 0x01;
+        private const byte HID_UART_OVERRUN_ERROR = 0x02;
         // uart parameter
-        private const byte HID_UART_FIVE_DATA_BITS = (byte)0x00;
-        private const byte HID_UART_SIX_DATA_BITS = (byte)0x01;
-        private const byte HID_UART_SEVEN_DATA_BITS = (byte)0x02;
-        private const byte HID_UART_EIGHT_DATA_BITS = (byte)0x03;
-        private const byte HID_UART_NO_PARITY = (byte)0x00;
-        private const byte HID_UART_ODD_PARITY = (byte)0x01;
-        private const byte HID_UART_EVEN_PARITY = (byte)0x02;
-        private const byte HID_UART_MARK_PARITY = (byte)0x03;
-        private const byte HID_UART_SPACE_PARITY = (byte)0x04;
-        private const byte HID_UART_SHORT_STOP_BIT = (byte)0x00;
-        private const byte HID_UART_LONG_STOP_BIT = (byte)0x01;
-        private const byte HID_UART_NO_FLOW_CONTROL = (byte)0x00;
-        private const byte HID_UART_RTS_CTS_FLOW_CONTROL = (byte)0x01;
+        private const byte HID_UART_FIVE_DATA_BITS = 0x00;
+        private const byte HID_UART_SIX_DATA_BITS = 0x01;
+        private const byte HID_UART_SEVEN_DATA_BITS = 0x02;
+        private const byte HID_UART_EIGHT_DATA_BITS = 0x03;
+        private const byte HID_UART_NO_PARITY = 0x00;
+        private const byte HID_UART_ODD_PARITY = 0x01;
+        private const byte HID_UART_EVEN_PARITY = 0x02;
+        private const byte HID_UART_MARK_PARITY = 0x03;
+        private const byte HID_UART_SPACE_PARITY = 0x04;
+        private const byte HID_UART_SHORT_STOP_BIT = 0x00;
+        private const byte HID_UART_LONG_STOP_BIT = 0x01;
+        private const byte HID_UART_NO_FLOW_CONTROL = 0x00;
+        private const byte HID_UART_RTS_CTS_FLOW_CONTROL = 0x01;
         // Input output buffer size
 
         private const uint HID_UART_MIN_READ_SIZE = 1;
@@ -244,7 +244,7 @@ namespace TeldaLor.PcLink.Connection
             bool isConnected = false;
             uint HIDNumber = 0;
             //先檢查是否連接了指定的HID Meter
-            if (QueryDeviceAmount() < 1) throw new TeldaLor.PcLink.Exceptions.ConnectToMeterException("HID meter not found");
+            if (QueryDeviceAmount() < 1) throw new ConnectToMeterException("HID meter not found");
             if (HidUart_GetNumDevices(ref HIDNumber, meterVID, meterPID) == 0)
             {
                 if (this.connectedHIDNO == 0)
@@ -331,7 +331,7 @@ namespace TeldaLor.PcLink.Connection
                     {
                         // 19200 is tried before 9600. Every failed attempt closes the handle
                         // before the next rate reopens it, and the first success ends the loop.
-                        BaudRateType[] tryBaudRateArray = new TeldaLor.PcLink.Meter.BaudRateType[] { BaudRateType.BR19200, TeldaLor.PcLink.Meter.BaudRateType.BR9600 };
+                        BaudRateType[] tryBaudRateArray = new BaudRateType[] { BaudRateType.BR19200, BaudRateType.BR9600 };
                         foreach (BaudRateType br in tryBaudRateArray)
                         {
                             this.baudRate = (uint)br;
@@ -420,7 +420,7 @@ namespace TeldaLor.PcLink.Connection
                         // Unlike the overload without a meter type, this loop stops at the first
                         // rate where the handshake and the model check both pass. A failed cable
                         // init throws at once, so 9600 is then never tried.
-                        BaudRateType[] tryBaudRateArray = new TeldaLor.PcLink.Meter.BaudRateType[] { BaudRateType.BR19200, TeldaLor.PcLink.Meter.BaudRateType.BR9600 };
+                        BaudRateType[] tryBaudRateArray = new BaudRateType[] { BaudRateType.BR19200, BaudRateType.BR9600 };
                         foreach (BaudRateType br in tryBaudRateArray)
                         {
                             this.baudRate = (uint)br;
@@ -562,7 +562,7 @@ namespace TeldaLor.PcLink.Connection
                     if (this.baudRate == 0)
                     {
                         //Try BR
-                        foreach (BaudRateType br in new BaudRateType[] { BaudRateType.BR19200, TeldaLor.PcLink.Meter.BaudRateType.BR9600 })
+                        foreach (BaudRateType br in new BaudRateType[] { BaudRateType.BR19200, BaudRateType.BR9600 })
                         {
                             if (br != BaudRateType.NotDefined)
                             {
@@ -615,7 +615,7 @@ namespace TeldaLor.PcLink.Connection
             int isOpen = 0;
             // Any handle still open is closed first, so that the Open below does not overwrite a
             // live handle.
-            if (HidUart_IsOpened(hidDevice, ref isOpen) == (int)HID_UART_SUCCESS &&
+            if (HidUart_IsOpened(hidDevice, ref isOpen) == HID_UART_SUCCESS &&
                 isOpen == 1 &&
                 HidUart_Close(hidDevice) == HID_UART_SUCCESS)
             {
@@ -625,7 +625,7 @@ namespace TeldaLor.PcLink.Connection
             // The bridge is always set to 8 data bits, no parity, one stop bit and no flow
             // control. Read and write timeouts both use RxTimeoutInMs. Each call runs only if the
             // one before it returned success.
-            return ((HidUart_Open(ref hidDevice, (uint)i, meterVID, meterPID) == 0) &&
+            return ((HidUart_Open(ref hidDevice, i, meterVID, meterPID) == 0) &&
                 (HidUart_SetUartConfig(hidDevice, baudRate, HID_UART_EIGHT_DATA_BITS, HID_UART_NO_PARITY, HID_UART_SHORT_STOP_BIT, HID_UART_NO_FLOW_CONTROL) == 0) &&
                 (HidUart_SetTimeouts(hidDevice, (uint)this.RxTimeoutInMs, (uint)this.RxTimeoutInMs) == 0));
         }
@@ -651,8 +651,8 @@ namespace TeldaLor.PcLink.Connection
                     ClearIOBuffer();
                     this.isBTDongleConnected = false;
                 }
-                int isClosed = HidUart_Close(hidDevice);
-                if (isClosed == 0) hidDevice = IntPtr.Zero;
+                int closeStatus = HidUart_Close(hidDevice);
+                if (closeStatus == 0) hidDevice = IntPtr.Zero;
                 else log.Error("CloseConnectionFail");
             }
         }
@@ -666,7 +666,7 @@ namespace TeldaLor.PcLink.Connection
             // Both native buffers are flushed, and then one read of up to 1024 bytes drains
             // anything still arriving. That data is thrown away. The read waits up to the current
             // read timeout.
-            HidUart_FlushBuffers(hidDevice, (byte)1, (byte)1);
+            HidUart_FlushBuffers(hidDevice, 1, 1);
 
             uint leftCnt = 1024;
             uint rxCnt = leftCnt;
@@ -758,8 +758,7 @@ namespace TeldaLor.PcLink.Connection
             byte[] rxArray = new byte[1024];
             uint RxExpected = (uint)rxArray.Length;
             uint RxActual = 0;
-            uint TimeoutInMillisecond = rxTimeout;
-            int rslt = HidUart_SetTimeouts(hidDevice, TimeoutInMillisecond, TimeoutInMillisecond);
+            int rslt = HidUart_SetTimeouts(hidDevice, rxTimeout, rxTimeout);
             rslt = HidUart_Read(hidDevice, rxArray, RxExpected, ref RxActual);
             switch (rslt)
             {
@@ -767,7 +766,7 @@ namespace TeldaLor.PcLink.Connection
                 case HID_UART_SUCCESS:
                     {
                         byte[] rxFinArray = new byte[RxActual];
-                        for (int i = 0; i < (int)RxActual; i++) rxFinArray[i] = rxArray[i];
+                        for (int i = 0; i < RxActual; i++) rxFinArray[i] = rxArray[i];
                         return rxFinArray;
                     }
                 default:
@@ -793,7 +792,7 @@ namespace TeldaLor.PcLink.Connection
                 case HID_UART_SUCCESS:
                     {
                         byte[] rxFinArray = new byte[RxActual];
-                        for (int i = 0; i < (int)RxActual; i++) rxFinArray[i] = rxArray[i];
+                        for (int i = 0; i < RxActual; i++) rxFinArray[i] = rxArray[i];
                         return rxFinArray;
                     }
                 default:
@@ -911,7 +910,7 @@ namespace TeldaLor.PcLink.Connection
             // Each ReceiveAT can block for up to timeoutInMS itself, so the total wait can come
             // close to twice timeoutInMS before TimeoutException is thrown. A null read is skipped
             // and the loop keeps polling.
-            DateTime starTime = DateTime.Now;    // performance time
+            DateTime startTime = DateTime.Now;    // performance time
             StringBuilder myBuilder = new StringBuilder();
             try
             {
@@ -932,9 +931,9 @@ namespace TeldaLor.PcLink.Connection
                     }
 
                     DateTime now = DateTime.Now;     //end measure
-                    if ((now - starTime).TotalMilliseconds > timeoutInMS)
+                    if ((now - startTime).TotalMilliseconds > timeoutInMS)
                     {
-                        throw new TimeoutException("timeout happen / process time(millisec) : " + (now - starTime).TotalMilliseconds);
+                        throw new TimeoutException("timeout happen / process time(millisec) : " + (now - startTime).TotalMilliseconds);
                     }
                     Thread.Sleep(1);
                 }
