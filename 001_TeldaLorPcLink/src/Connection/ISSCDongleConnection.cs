@@ -67,7 +67,7 @@ namespace TeldaLor.PcLink.Connection
                 log.Debug("ISSCDongleConnection catch ::" + ex.Message);
                 // Any failure to set up or open the port reaches the caller as
                 // CreateConnectionException carrying the original message.
-                throw new Exceptions.CreateConnectionException(ex.Message);
+                throw new CreateConnectionException(ex.Message);
             }
             finally
             {
@@ -452,13 +452,13 @@ namespace TeldaLor.PcLink.Connection
                 {
                     case 0x04:
                         byte eventCode = (byte)serialPort.ReadByte();
-                        byte parameterTotallLength = (byte)serialPort.ReadByte();
+                        byte parameterTotalLength = (byte)serialPort.ReadByte();
                         Console.WriteLine("eventCode::" + eventCode);
-                        Console.WriteLine("length::" + parameterTotallLength);
+                        Console.WriteLine("length::" + parameterTotalLength);
                         // ReadByte blocks up to the 2000 ms ReadTimeout for each byte. A short frame
                         // throws TimeoutException, which the catch below logs.
-                        byte[] rxData = new byte[parameterTotallLength];
-                        for (int i = 0; i < parameterTotallLength; i++)
+                        byte[] rxData = new byte[parameterTotalLength];
+                        for (int i = 0; i < parameterTotalLength; i++)
                         {
                             rxData[i] = (byte)serialPort.ReadByte();
                             Console.WriteLine("," + rxData[i]);
@@ -477,7 +477,7 @@ namespace TeldaLor.PcLink.Connection
                                 CmdDiscoveryParse_0xC2(rxData);
                                 break;
                         }
-                        break;//  parameterTotallLength +2 is event length.
+                        break;//  parameterTotalLength +2 is event length.
                     case 0x02:
                         ATCmdParse(serialPort.ReadExisting());
                         break;
@@ -671,7 +671,7 @@ namespace TeldaLor.PcLink.Connection
             }
             catch (Exception e)
             {
-                throw new Exceptions.ParameterException(e.Message);
+                throw new ParameterException(e.Message);
             }
             try
             {
@@ -733,7 +733,7 @@ namespace TeldaLor.PcLink.Connection
             }
             catch (Exception e)
             {
-                throw new Exceptions.ParameterException(e.Message);
+                throw new ParameterException(e.Message);
             }
 
             try
@@ -796,19 +796,19 @@ namespace TeldaLor.PcLink.Connection
         {
             byte[] command;
             byte[] asciiBytes;
-            string cmdATCommand,hexDecString;
+            string cmdATCommand,hexString;
             DateTime startTime;
             bool status = false;
             try
             {
-                hexDecString = string.Empty;
+                hexString = string.Empty;
                 for (int i = 0; i < txData.Length; i++)
-                    hexDecString += txData[i].ToString("X2");
-                cmdATCommand = "+ISSC_BYPASS:"+hexDecString;
+                    hexString += txData[i].ToString("X2");
+                cmdATCommand = "+ISSC_BYPASS:"+hexString;
             }
             catch (Exception e)
             {
-                throw new Exceptions.ParameterException(e.Message);
+                throw new ParameterException(e.Message);
             }
             try
             {
