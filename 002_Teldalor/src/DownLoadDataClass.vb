@@ -32,12 +32,12 @@ Public Class DownLoadDataClass
     ' A port of 0 shows a progress notice while the search runs; the notice is closed whatever the
     ' result.
     If inCOMPort = 0 Then
-      Dim dline As New Teldalor.DetectComport()
-      dline.Owner = System.Windows.Forms.Form.ActiveForm
-      dline.TextBox1.Text = MainForm.rm.GetString("MSG_DetectCOM")
-      dline.Show()
+      Dim detectNotice As New Teldalor.DetectComport()
+      detectNotice.Owner = System.Windows.Forms.Form.ActiveForm
+      detectNotice.TextBox1.Text = MainForm.rm.GetString("MSG_DetectCOM")
+      detectNotice.Show()
       retbl = ComWithMeter()
-      dline.Close()
+      detectNotice.Close()
     Else
       retbl = ComWithMeter()
     End If
@@ -53,7 +53,7 @@ Public Class DownLoadDataClass
     Dim retbl As Boolean = False
     Dim i As Integer
 
-    Dim tmpMeterNames() As String
+    Dim modelSuffixes() As String
     Try
       ' An already open port is closed first; if that fails, detection is not attempted.
       If myPort.TDIC_IsOpened Then
@@ -64,27 +64,27 @@ Public Class DownLoadDataClass
       i = 0
       Select Case CheckStr
         Case "TD4225"
-          tmpMeterNames = New String() {"A", "C"}
+          modelSuffixes = New String() {"A", "C"}
         Case "TD3215"
-          tmpMeterNames = New String() {"C", "A"}
+          modelSuffixes = New String() {"C", "A"}
         Case "TD3213"
-          tmpMeterNames = New String() {"C", "A"}
+          modelSuffixes = New String() {"C", "A"}
         Case Else
-          tmpMeterNames = New String() {""}
+          modelSuffixes = New String() {""}
       End Select
 
-      If tmpMeterNames.Length > 1 Then
+      If modelSuffixes.Length > 1 Then
         retbl = False
 
         ' These models answer to the base ID plus a letter suffix; the suffixes are tried in the
         ' listed order, at most two attempts, stopping at the first port whose model check passes.
         While (retbl = False) AndAlso (i < 2)
-          tmpPort = myPort.TDIC_CommWithMeter(inCOMPort, CheckStr & tmpMeterNames(i).ToString)
+          tmpPort = myPort.TDIC_CommWithMeter(inCOMPort, CheckStr & modelSuffixes(i))
           If tmpPort >= 0 Then
             ' A non-negative result is the port the meter answered on; keeping it makes later
             ' attempts and reads use that port.
             inCOMPort = tmpPort
-            If myPort.TDIC_CheckModelNo(CheckStr & tmpMeterNames(i).ToString, tmpPort) Then
+            If myPort.TDIC_CheckModelNo(CheckStr & modelSuffixes(i), tmpPort) Then
               retbl = True
               ' On success the model the meter reports replaces the configured ID, so every later
               ' read, clear or test call uses the model actually found rather than the one asked
@@ -207,9 +207,7 @@ Public Class DownLoadDataClass
   End Function
 
   Function GetVersion() As String
-    Dim VS As String = Nothing
-    VS = myPort.TDIC_GetDllVersion
-    Return VS
+    Return myPort.TDIC_GetDllVersion
   End Function
 
   Function getLastNRecord(ByVal N As Short) As DataTable
@@ -229,7 +227,7 @@ Public Class DownLoadDataClass
     m_ixDT.Columns.Add("MNote")
 
     Try
-      Dim rtn As Integer = myPort.TDIC_ReadStorageNum(Convert.ToString(CheckStr))
+      Dim rtn As Integer = myPort.TDIC_ReadStorageNum(CheckStr)
       ' Both 0 and 65535 are treated as an empty meter; negative counts are library errors.
       ' Callers get Nothing in all three cases.
       If rtn = 0 OrElse rtn = 65535 Then
@@ -259,7 +257,7 @@ Public Class DownLoadDataClass
         ' starting "-1" aborts the whole download and returns Nothing, discarding rows read so
         ' far.
         If tStr.Trim <> "" AndAlso tStr.ToUpper <> "EMPTY" AndAlso tStr.Substring(0, 2) <> "-1" Then
-          '04/13/2005,06:80 pm,1,165,Gen,0
+          '04/13/2005,06:30 pm,1,165,Gen,0
           m_FieldAry = tStr.Split(",")
           row(0) = m_FieldAry(0)
           ' Only the first five characters of the time are kept, e.g. "06:30 pm" becomes "06:30";
@@ -377,7 +375,7 @@ Public Class DownLoadDataClass
         tStr = myPort.TDIC_ReadStorageDataAdv(CheckStr, 0, UserNo, i)
         ' Unlike the single-user read, any record starting with "-" is treated as a read failure.
         If tStr.Trim <> "" AndAlso tStr.ToUpper <> "EMPTY" AndAlso tStr.Substring(0, 1) <> "-" Then
-          '04/13/2005,06:80 pm,1,165,Gen,0
+          '04/13/2005,06:30 pm,1,165,Gen,0
           m_FieldAry = tStr.Split(",")
           row(0) = m_FieldAry(0)
           row(1) = m_FieldAry(1).Substring(0, 2) & ":" & m_FieldAry(1).Substring(3, 2)
@@ -504,15 +502,15 @@ Public Class DownLoadDataClass
   ''' Left-pads with zeros to two characters: "7" gives "07", "" gives "00", longer strings are
   ''' returned unchanged.
   ''' </summary>
-  Public Function CoverString2(ByVal test As String) As String
+  Public Function CoverString2(ByVal text As String) As String
     Dim i As Integer = 0
-    Dim ss As String = test
-    i = test.Length
+    Dim padded As String = text
+    i = text.Length
     While (i <= 1)
-      ss = "0" + ss
+      padded = "0" + padded
       i = i + 1
     End While
-    Return ss
+    Return padded
   End Function
 
 
