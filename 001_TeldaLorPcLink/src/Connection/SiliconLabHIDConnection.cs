@@ -209,7 +209,7 @@ namespace TeldaLor.PcLink.Connection
             uint numDevices = 0;
             // Any non-zero native status counts as "no devices", so a driver error and an empty
             // bus look the same to the caller.
-            return (HidUart_GetNumDevices(ref numDevices, meterVID, meterPID) != 0) ?
+            return (HidUart_GetNumDevices(ref numDevices, meterVID, meterPID) != HID_UART_SUCCESS) ?
                 0 : (int)numDevices;
         }
 
@@ -226,7 +226,7 @@ namespace TeldaLor.PcLink.Connection
                 // stored and applied by initHIDCable on the next open.
                 if (IsConnectionOpened())
                 {
-                    if (HidUart_SetTimeouts(hidDevice, (uint)value, (uint)value) != 0)
+                    if (HidUart_SetTimeouts(hidDevice, (uint)value, (uint)value) != HID_UART_SUCCESS)
                     {
                         // A failed native call throws here, after base.RxTimeoutInMs already holds
                         // the new value.
@@ -245,7 +245,7 @@ namespace TeldaLor.PcLink.Connection
             uint HIDNumber = 0;
             //先檢查是否連接了指定的HID Meter
             if (QueryDeviceAmount() < 1) throw new ConnectToMeterException("HID meter not found");
-            if (HidUart_GetNumDevices(ref HIDNumber, meterVID, meterPID) == 0)
+            if (HidUart_GetNumDevices(ref HIDNumber, meterVID, meterPID) == HID_UART_SUCCESS)
             {
                 if (this.connectedHIDNO == 0)
                 {
@@ -279,7 +279,7 @@ namespace TeldaLor.PcLink.Connection
             uint HIDNumber = 0;
             //先檢查是否連接了指定的HID Meter
             if (QueryDeviceAmount() < 1) throw new ConnectToMeterException("HID meter not found");
-            if (HidUart_GetNumDevices(ref HIDNumber, meterVID, meterPID) == 0)
+            if (HidUart_GetNumDevices(ref HIDNumber, meterVID, meterPID) == HID_UART_SUCCESS)
             {
                 if (this.connectedHIDNO == 0)
                 {
@@ -555,7 +555,7 @@ namespace TeldaLor.PcLink.Connection
                 return true;
 
             uint HIDNumber = 0;
-            if (HidUart_GetNumDevices(ref HIDNumber, meterVID, meterPID) == 0)
+            if (HidUart_GetNumDevices(ref HIDNumber, meterVID, meterPID) == HID_UART_SUCCESS)
             {
                 for (uint i = 0; i < HIDNumber; i++) // check each hid device
                 {
@@ -625,15 +625,15 @@ namespace TeldaLor.PcLink.Connection
             // The bridge is always set to 8 data bits, no parity, one stop bit and no flow
             // control. Read and write timeouts both use RxTimeoutInMs. Each call runs only if the
             // one before it returned success.
-            return ((HidUart_Open(ref hidDevice, i, meterVID, meterPID) == 0) &&
-                (HidUart_SetUartConfig(hidDevice, baudRate, HID_UART_EIGHT_DATA_BITS, HID_UART_NO_PARITY, HID_UART_SHORT_STOP_BIT, HID_UART_NO_FLOW_CONTROL) == 0) &&
-                (HidUart_SetTimeouts(hidDevice, (uint)this.RxTimeoutInMs, (uint)this.RxTimeoutInMs) == 0));
+            return ((HidUart_Open(ref hidDevice, i, meterVID, meterPID) == HID_UART_SUCCESS) &&
+                (HidUart_SetUartConfig(hidDevice, baudRate, HID_UART_EIGHT_DATA_BITS, HID_UART_NO_PARITY, HID_UART_SHORT_STOP_BIT, HID_UART_NO_FLOW_CONTROL) == HID_UART_SUCCESS) &&
+                (HidUart_SetTimeouts(hidDevice, (uint)this.RxTimeoutInMs, (uint)this.RxTimeoutInMs) == HID_UART_SUCCESS));
         }
         private bool IsConnectionOpened()
         {
             int isOpen = 0;
             return (hidDevice != IntPtr.Zero &&
-                HidUart_IsOpened(hidDevice, ref isOpen) == 0 &&
+                HidUart_IsOpened(hidDevice, ref isOpen) == HID_UART_SUCCESS &&
                 isOpen == 1);
         }
 
@@ -652,7 +652,7 @@ namespace TeldaLor.PcLink.Connection
                     this.isBTDongleConnected = false;
                 }
                 int closeStatus = HidUart_Close(hidDevice);
-                if (closeStatus == 0) hidDevice = IntPtr.Zero;
+                if (closeStatus == HID_UART_SUCCESS) hidDevice = IntPtr.Zero;
                 else log.Error("CloseConnectionFail");
             }
         }
@@ -691,7 +691,7 @@ namespace TeldaLor.PcLink.Connection
             for (int z = 0; z < dataLength; z++)
             {
                 txCmdArray[0] = txCmd[z];
-                if (HidUart_Write(hidDevice, txCmdArray, txlen, ref txcnt) == 0)
+                if (HidUart_Write(hidDevice, txCmdArray, txlen, ref txcnt) == HID_UART_SUCCESS)
                 {
                     isSent = true;
                     sentCnt++;
@@ -872,7 +872,7 @@ namespace TeldaLor.PcLink.Connection
             List<String> returnMacList = new List<string>();
             try
             {
-                if (HidUart_GetNumDevices(ref HIDNumber, meterVID, meterPID) == 0)
+                if (HidUart_GetNumDevices(ref HIDNumber, meterVID, meterPID) == HID_UART_SUCCESS)
                 {
                     for (uint i = 0; i < HIDNumber; i++) // check each hid device
                     {
